@@ -6,11 +6,7 @@ Namespace ASP
     <System.Runtime.CompilerServices.CompilerGlobalScope()>
     Public Class common_pageredirect_aspx
         Inherits Global.UserCheck
-
-        Protected WithEvents Head1 As HtmlHead
-        Protected WithEvents divStatus As HtmlGenericControl
-        Protected WithEvents divMessage As HtmlGenericControl
-        Protected WithEvents CallingPageDiv As HtmlGenericControl
+        Implements System.Web.SessionState.IRequiresSessionState
 
         Private Shared __initialized As Boolean
         Private Shared __stringResource As Object

@@ -1,0 +1,48 @@
+-- The tables that PageRedirect.aspx reads, with a small sample. Loading it again starts afresh.
+DROP TABLE IF EXISTS USERS, CHECKLISTSETTINGS, HOSPITAL, COUNTERS, COUNTERSETTINGS;
+DROP COLLATION IF EXISTS NOCASE;
+-- Short names compare without regard to case, as the page's links give them in either.
+CREATE COLLATION NOCASE (provider = icu, locale = 'und-u-ks-level2', deterministic = false);
+
+CREATE TABLE USERS (
+    US_CODE varchar(10) PRIMARY KEY,
+    GRP_KEY integer NOT NULL,
+    USC_NAME varchar(50) NOT NULL,
+    USC_PASS varchar(200),
+    USC_REALNAME varchar(100),
+    USC_STATUS char(1) NOT NULL DEFAULT 'Y'
+);
+CREATE TABLE CHECKLISTSETTINGS (
+    CK_CODE varchar(10) PRIMARY KEY,
+    CKS_SHORTNAME varchar(20) COLLATE NOCASE NOT NULL
+);
+CREATE TABLE HOSPITAL (
+    HO_CODE varchar(10) PRIMARY KEY,
+    HOC_NAME varchar(100) NOT NULL,
+    HO_CENTRAL boolean NOT NULL DEFAULT false
+);
+CREATE TABLE COUNTERS (
+    CN_CODE varchar(10) NOT NULL,
+    HO_CODE varchar(10) NOT NULL REFERENCES HOSPITAL,
+    CNC_DESC varchar(100) NOT NULL,
+    PRIMARY KEY (CN_CODE, HO_CODE)
+);
+CREATE TABLE COUNTERSETTINGS (
+    OPC_CNCODE varchar(10) NOT NULL,
+    HO_CODE varchar(10) NOT NULL,
+    OPC_IPCOLLCOUNTER varchar(10) NOT NULL,
+    PRIMARY KEY (OPC_CNCODE, HO_CODE),
+    FOREIGN KEY (OPC_CNCODE, HO_CODE) REFERENCES COUNTERS,
+    FOREIGN KEY (OPC_IPCOLLCOUNTER, HO_CODE) REFERENCES COUNTERS
+);
+
+-- USC_PASS holds each password enciphered as ClassDbFunctions.DecriptPass reads it:
+-- ADMIN's is admin123, NURSE1's nurse123, OLDUSER's old123.
+INSERT INTO USERS VALUES
+    ('U001', 1, 'ADMIN', '5C60D253D67599ABBFBC5CE9EE44B836', 'System Administrator', 'Y'),
+    ('U002', 2, 'NURSE1', '2AB2CBA080FC47312B5B4CFA596ED31D', 'Mary Thomas', 'Y'),
+    ('U003', 2, 'OLDUSER', '5885E88743B3E8C7DA2D25D0BB9ABA25', 'Former Staff', 'N');
+INSERT INTO CHECKLISTSETTINGS VALUES ('CK01', 'ADCK01'), ('CK02', 'PACK01'), ('CK03', 'DICK01');
+INSERT INTO HOSPITAL VALUES ('H01', 'General Hospital', true);
+INSERT INTO COUNTERS VALUES ('C01', 'H01', 'OP Counter'), ('C02', 'H01', 'IP Collection Counter');
+INSERT INTO COUNTERSETTINGS VALUES ('C01', 'H01', 'C02');
