@@ -102,6 +102,7 @@ Partial Public Class UserCheck
 
                 strUserId = DS.Tables("LOGINUSERS").Rows(0)("USC_NAME")
                 UserCode = DS.Tables("LOGINUSERS").Rows(0)("US_CODE")
+                Session("Pwd") = SessionKey
                 Session.Item("UserRealName") = IIf(IsDBNull(DS.Tables("LOGINUSERS").Rows(0)("USC_REALNAME")), "", (DS.Tables("LOGINUSERS").Rows(0)("USC_REALNAME")))
                 If (Len(Request("ExtFrom")) > 0) Then
                     Session("UserName") = Request("uname")
@@ -376,6 +377,7 @@ Partial Public Class UserCheck
                 strUserId = DS.Tables("LOGINUSERS").Rows(0)("USC_NAME")
                 UserCode = DS.Tables("LOGINUSERS").Rows(0)("US_CODE")
                 Session("PRSERVICE") = "Y"
+                Session("Pwd") = SessionKey
                 Session("UserName") = Request("uname")
                 Session("UserRealName") = strUserId
 

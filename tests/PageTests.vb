@@ -36,4 +36,66 @@ Public Class PageTests
         Assert.Contains("<div id=""divMessage"">Permission Denied...</div>", strBody)
         Assert.DoesNotContain(Spinner, strBody)
     End Sub
+
+    <Fact>
+    Public Sub RefusalsShowTheMessageAreaWithoutSpinner()
+        Assert.Contains("Permission Denied...", Body("UName=olduser&Session=" & Token("old123") & "&Url=/next.aspx"))
+        For Each strToken As String In {Token("nurse123"), Token("admin123", "ANOTHER_KEY")}
+            Dim strBody As String = Body("UName=admin&Session=" & strToken & "&Url=/next.aspx")
+            Assert.Contains("<div id=""divMessage"">", strBody)
+            Assert.DoesNotContain(Spinner, strBody)
+        Next
+    End Sub
+
+    <Fact>
+    Public Sub ModulePageLinkRedirectsToThePage()
+        Dim client As HttpClient = NewClient()
+        Assert.EndsWith("/PainAssessmentSheet.aspx?PatNo=1", Location(client, "UName=admin&Session=" & Token("admin123") & "&Page=painassesment&PatNo=1"))
+        Assert.EndsWith("/CheckListDetail.aspx?PatNo=1&CK_CODE=CK02", Location(client, "UName=admin&Session=" & Token("admin123") & "&Page=pack01&PatNo=1"))
+    End Sub
+
+    <Fact>
+    Public Sub UrlLinkRedirectsToTheUrlWithTheOtherParameters()
+        Assert.Equal("http://module.example/next.aspx?a=1&PatNo=7", Location(NewClient(), "UName=nurse1&Session=" & Token("nurse123") & "&Url=http://module.example/next.aspx?a=1&PatNo=7"))
+    End Sub
+
+    <Fact>
+    Public Sub IpAdvanceEmbedsTheAdvanceScreenOrLogsAMissingCounter()
+        Dim strQuery As String = "UName=nurse1&Session=" & Token("nurse123") & "&Page=Ipadvance&Url=x&usCode=" & Guid.NewGuid().ToString("N") & "&IpCounter="
+        Dim strBody As String = Body(strQuery & "C01")
+        Assert.Contains(" src=""../IP/IPAdvance.aspx?CallFrom=PB""", strBody)
+        Assert.DoesNotContain(Spinner, strBody)
+        Body(strQuery & "C02")
+        Dim strLog As String = File.ReadAllText(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "../../../../src", ConfigurationManager.AppSettings("LogFile")))
+        Assert.Contains("Method : OpoLink , Exception: IP Counter not found  Exception Path : /Common/PageRedirect.aspx?" & strQuery & "C02", strLog)
+    End Sub
+
+    <Fact>
+    Public Sub IpReceiptEmbedsTheReceiptScreen()
+        Assert.Contains(" src=""../IP/ReceiptEntry.aspx""", Body("UName=nurse1&Session=" & Token("nurse123") & "&Page=IpReceiept&Url=x&IpCounter=C01"))
+    End Sub
+
+    <Fact>
+    Public Sub PatientRecordServiceRedirectsToTheUrlOnly()
+        Dim strQuery As String = "PRSERVICE=Y&UName=admin&Session=" & Token("admin123")
+        Assert.Equal("http://records.example/service.aspx", Location(NewClient(), strQuery & "&Url=http://records.example/service.aspx"))
+        Assert.Contains("Permission Denied...", Body(strQuery))
+    End Sub
+
+    <Fact>
+    Public Sub ExternalLinkPassesTheSignedInUserOn()
+        Dim client As HttpClient = NewClient()
+        Location(client, "UName=admin&Session=" & Token("admin123") & "&Page=painassesment")
+        Dim strLink As String = Location(client, "ExtUrl=Y&Url=http://other.example/in.aspx?a=1")
+        Assert.StartsWith("http://other.example/in.aspx?a=1&UName=ADMIN&HoCode=H01&Session=", strLink)
+        Dim strToken As String = strLink.Substring(strLink.IndexOf("&Session=") + 9)
+        Assert.EndsWith("/PainAssessmentSheet.aspx?PatNo=2", Location(NewClient(), "UName=admin&Session=" & strToken & "&Page=painassesment&PatNo=2"))
+    End Sub
+
+    <Fact>
+    Public Sub ExtFromFillsTheSessionForAUserNotInUsers()
+        Dim client As HttpClient = NewClient()
+        Assert.Equal("http://external.example/a.aspx", Location(client, "ExtFrom=HIS&uname=visitor&userCode=V9&Url=http://external.example/a.aspx"))
+        Assert.StartsWith("http://other.example/in.aspx&UName=visitor&HoCode=H01&Session=", Location(client, "ExtUrl=Y&Url=http://other.example/in.aspx"))
+    End Sub
 End Class

@@ -3,7 +3,7 @@ Namespace Cylaza.Mediware.CAS.Core
 
         'Enciphers text under the key; the token is hexadecimal, so it travels in a query string as it is.
         Public Function GetEncriptData(ByVal strText As String, ByVal strKey As String) As String
-            Dim data() As Byte = Encoding.UTF8.GetBytes(strText)
+            Dim data() As Byte = Encoding.UTF8.GetBytes(If(strText, ""))
             Using cipher As SymmetricAlgorithm = CreateCipher(strKey)
                 data = cipher.CreateEncryptor().TransformFinalBlock(data, 0, data.Length)
             End Using
