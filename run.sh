@@ -18,7 +18,7 @@ if ! runuser -u postgres -- psql -tAc "select 1 from pg_roles where rolname='pag
     LOAD=1
 fi
 if [ -n "$LOAD" ] || [ "$1" = test ]; then
-    PGPASSWORD=pageredirect psql -q -h 127.0.0.1 -U pageredirect -d pageredirect -v ON_ERROR_STOP=1 < src/App_Data/Schema.sql 2> /dev/null
+    PGPASSWORD=pageredirect PGOPTIONS=--client-min-messages=warning psql -q -h 127.0.0.1 -U pageredirect -d pageredirect -v ON_ERROR_STOP=1 < src/App_Data/Schema.sql
 fi
 dotnet build src/App.vbproj -nologo -v q
 
