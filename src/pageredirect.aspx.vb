@@ -113,10 +113,11 @@ Partial Public Class UserCheck
 
                 End If
             Else
-                If (Len(Request("ExtFrom")) > 0) Then
-                    Session("UserName") = Request("uname")
-                    Session("UserCode") = Request("userCode")
-                End If
+                divStatus.Visible = False
+                divMessage.Visible = True
+                divMessage.InnerText = "Permission Denied..."
+
+                Exit Sub
             End If
 
 
@@ -154,7 +155,7 @@ Partial Public Class UserCheck
                     If (Strparam.Length > 0) Then
                         Strparam = Strparam + "&"
                     End If
-                    Strparam = Strparam + Request.QueryString.Keys.Item(R) + "=" + Request.QueryString(R)
+                    Strparam = Strparam + Server.UrlEncode(Request.QueryString.Keys.Item(R)) + "=" + Server.UrlEncode(Request.QueryString(R))
 
                 Next
                 Dim CheckListName As String
@@ -223,7 +224,7 @@ Partial Public Class UserCheck
                         If (Strparam.Length > 0) Then
                             Strparam = Strparam + "&"
                         End If
-                        Strparam = Strparam + Request.QueryString.Keys.Item(R) + "=" + Request.QueryString(R)
+                        Strparam = Strparam + Server.UrlEncode(Request.QueryString.Keys.Item(R)) + "=" + Server.UrlEncode(Request.QueryString(R))
 
                     End If
                 Next
@@ -293,7 +294,7 @@ Partial Public Class UserCheck
 
 
                 Else
-                    Response.Redirect(Strparam)
+                    Response.Redirect(LocalUrl(Strparam))
                 End If
 
             Else
@@ -308,7 +309,7 @@ Partial Public Class UserCheck
 
         Catch ex As Exception
             genObj.AddToLogFile("Method : " & System.Reflection.MethodBase.GetCurrentMethod().Name & " , Exception: " & ex.Message & " Exception Path : " & HttpContext.Current.Request.RawUrl, ex, "", "")
-            DS.Dispose()
+            If Not IsNothing(DS) Then DS.Dispose()
 
         End Try
     End Sub
@@ -408,7 +409,7 @@ Partial Public Class UserCheck
                     If (Strparam.Length > 0) Then
                         Strparam = Strparam + "&"
                     End If
-                    Strparam = Strparam + Request.QueryString.Keys.Item(R) + "=" + Request.QueryString(R)
+                    Strparam = Strparam + Server.UrlEncode(Request.QueryString.Keys.Item(R)) + "=" + Server.UrlEncode(Request.QueryString(R))
 
                 Next
 
@@ -425,12 +426,12 @@ Partial Public Class UserCheck
                         If (Strparam.Length > 0) Then
                             Strparam = Strparam + "&"
                         End If
-                        Strparam = Strparam + Request.QueryString.Keys.Item(R) + "=" + Request.QueryString(R)
+                        Strparam = Strparam + Server.UrlEncode(Request.QueryString.Keys.Item(R)) + "=" + Server.UrlEncode(Request.QueryString(R))
 
                     End If
                 Next
 
-                Response.Redirect(Strparam, False)
+                Response.Redirect(LocalUrl(Strparam), False)
 
             Else
                 divStatus.Visible = False
@@ -444,7 +445,7 @@ Partial Public Class UserCheck
 
         Catch ex As Exception
             genObj.AddToLogFile("Method : " & System.Reflection.MethodBase.GetCurrentMethod().Name & " , Exception: " & ex.Message & " Exception Path : " & HttpContext.Current.Request.RawUrl, ex, "", "")
-            DS.Dispose()
+            If Not IsNothing(DS) Then DS.Dispose()
 
         End Try
 
@@ -463,8 +464,8 @@ Partial Public Class UserCheck
 
         Try
             Dim RecVal As String = ""
-            RecVal = "&UName=" & Session("UserName") & "&HoCode=" & Session("HoCode") & "&Session=" & genObj.GetEncriptData(Session("Pwd"), "ENCRYPTION_KEY" + DateTime.Now.ToString("yyyyMMddhh"))
-            Response.Redirect(LinkAddress & RecVal, False)
+            RecVal = "&UName=" & Server.UrlEncode(Session("UserName")) & "&HoCode=" & Server.UrlEncode(Session("HoCode")) & "&Session=" & genObj.GetEncriptData(Session("Pwd"), "ENCRYPTION_KEY" + DateTime.Now.ToString("yyyyMMddhh"))
+            Response.Redirect(LocalUrl(LinkAddress & RecVal), False)
 
         Catch ex As Exception
             genObj.AddToLogFile("Method : " & System.Reflection.MethodBase.GetCurrentMethod().Name & " , Exception: " & ex.Message & " Exception Path : " & HttpContext.Current.Request.RawUrl, ex, "", "")
@@ -473,6 +474,18 @@ Partial Public Class UserCheck
     End Function
 
 #End Region
+
+#End Region
+
+#Region "LocalUrl"
+
+    'A redirect stays on this site: an address on another host is refused.
+    Private Function LocalUrl(ByVal LinkAddress As String) As String
+        If New Uri(Request.Url, LinkAddress).Authority <> Request.Url.Authority Then
+            Throw New Exception("Url is not on this site : " & LinkAddress)
+        End If
+        Return LinkAddress
+    End Function
 
 #End Region
 

@@ -55,8 +55,10 @@ Public Class PageTests
     End Sub
 
     <Fact>
-    Public Sub UrlLinkRedirectsToTheUrlWithTheOtherParameters()
-        Assert.Equal("http://module.example/next.aspx?a=1&PatNo=7", Location(NewClient(), "UName=nurse1&Session=" & Token("nurse123") & "&Url=http://module.example/next.aspx?a=1&PatNo=7"))
+    Public Sub UrlLinkRedirectsToTheUrlOnThisSiteWithTheOtherParameters()
+        Dim strQuery As String = "UName=nurse1&Session=" & Token("nurse123") & "&Url="
+        Assert.Equal("/Module/next.aspx?a=1&PatNo=7", Location(NewClient(), strQuery & "/Module/next.aspx?a=1&PatNo=7"))
+        Assert.Contains(Spinner, Body(strQuery & "http://module.example/next.aspx"))
     End Sub
 
     <Fact>
@@ -78,7 +80,8 @@ Public Class PageTests
     <Fact>
     Public Sub PatientRecordServiceRedirectsToTheUrlOnly()
         Dim strQuery As String = "PRSERVICE=Y&UName=admin&Session=" & Token("admin123")
-        Assert.Equal("http://records.example/service.aspx", Location(NewClient(), strQuery & "&Url=http://records.example/service.aspx"))
+        Assert.Equal("/PR/service.aspx", Location(NewClient(), strQuery & "&Url=/PR/service.aspx"))
+        Assert.Contains(Spinner, Body(strQuery & "&Url=http://records.example/service.aspx"))
         Assert.Contains("Permission Denied...", Body(strQuery))
     End Sub
 
@@ -86,16 +89,18 @@ Public Class PageTests
     Public Sub ExternalLinkPassesTheSignedInUserOn()
         Dim client As HttpClient = NewClient()
         Location(client, "UName=admin&Session=" & Token("admin123") & "&Page=painassesment")
-        Dim strLink As String = Location(client, "ExtUrl=Y&Url=http://other.example/in.aspx?a=1")
-        Assert.StartsWith("http://other.example/in.aspx?a=1&UName=ADMIN&HoCode=H01&Session=", strLink)
+        Assert.Contains(Spinner, Body("ExtUrl=Y&Url=http://other.example/in.aspx?a=1"))
+        Dim strLink As String = Location(client, "ExtUrl=Y&Url=/Other/in.aspx?a=1")
+        Assert.StartsWith("/Other/in.aspx?a=1&UName=ADMIN&HoCode=H01&Session=", strLink)
         Dim strToken As String = strLink.Substring(strLink.IndexOf("&Session=") + 9)
         Assert.EndsWith("/PainAssessmentSheet.aspx?PatNo=2", Location(NewClient(), "UName=admin&Session=" & strToken & "&Page=painassesment&PatNo=2"))
     End Sub
 
     <Fact>
-    Public Sub ExtFromFillsTheSessionForAUserNotInUsers()
+    Public Sub ExtFromFillsTheSessionForAUserInUsersOnly()
+        Assert.Contains("Permission Denied...", Body("ExtFrom=HIS&uname=visitor&userCode=V9&Url=/External/a.aspx"))
         Dim client As HttpClient = NewClient()
-        Assert.Equal("http://external.example/a.aspx", Location(client, "ExtFrom=HIS&uname=visitor&userCode=V9&Url=http://external.example/a.aspx"))
-        Assert.StartsWith("http://other.example/in.aspx&UName=visitor&HoCode=H01&Session=", Location(client, "ExtUrl=Y&Url=http://other.example/in.aspx"))
+        Assert.Equal("/External/a.aspx", Location(client, "ExtFrom=HIS&uname=nurse1&Session=" & Token("nurse123") & "&userCode=V9&Url=/External/a.aspx"))
+        Assert.StartsWith("/Other/in.aspx&UName=nurse1&HoCode=H01&Session=", Location(client, "ExtUrl=Y&Url=/Other/in.aspx"))
     End Sub
 End Class
