@@ -87,22 +87,16 @@ Namespace ASP
         <DebuggerNonUserCode()>
         Private Sub __BuildControlTree(ByVal ctrl As common_pageredirect_aspx)
             InitializeCulture()
-            Dim head As HtmlHead
-            Dim statusDiv, messageDiv, frame As HtmlGenericControl
             ' Controls render in the order they are added here.
             Dim parser As IParserAccessor = ctrl
             parser.AddParsedSubObject(New LiteralControl(vbCrLf & "<!DOCTYPE html PUBLIC ""-//W3C//DTD XHTML 1.0 Transitional//EN"" ""http://www.w3.org/TR/xhtml1/DTD/xhtml1-transitional.dtd"">" & vbCrLf & "<html xmlns=""http://www.w3.org/1999/xhtml"">" & vbCrLf))
-            head = __BuildControlHead1()
-            parser.AddParsedSubObject(head)
+            parser.AddParsedSubObject(__BuildControlHead1())
             parser.AddParsedSubObject(New LiteralControl(vbCrLf & "<body>" & vbCrLf & "    "))
-            statusDiv = __BuildControldivStatus()
-            parser.AddParsedSubObject(statusDiv)
+            parser.AddParsedSubObject(__BuildControldivStatus())
             parser.AddParsedSubObject(New LiteralControl(vbCrLf & "    "))
-            messageDiv = __BuildControldivMessage()
-            parser.AddParsedSubObject(messageDiv)
+            parser.AddParsedSubObject(__BuildControldivMessage())
             parser.AddParsedSubObject(New LiteralControl(vbCrLf & "    <div style=""width:100%"">" & vbCrLf & "    "))
-            frame = __BuildControlCallingPageDiv()
-            parser.AddParsedSubObject(frame)
+            parser.AddParsedSubObject(__BuildControlCallingPageDiv())
             parser.AddParsedSubObject(New LiteralControl(vbCrLf & "    </div>" & vbCrLf & "   " & vbCrLf & "</body>" & vbCrLf & "</html>" & vbCrLf & vbCrLf))
         End Sub
 
