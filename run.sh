@@ -12,7 +12,9 @@ stop
 
 which mono fastcgi-mono-server4 nginx > /dev/null ||
     { apt-get update && DEBIAN_FRONTEND=noninteractive apt-get install -y mono-devel mono-fastcgi-server4 nginx-light; }
-pg_ctlcluster 15 main status > /dev/null || pg_ctlcluster 15 main start
+# pg_ctl's status trusts a stale pid file that names a live process; pg_isready asks the server itself.
+pg_isready -q || pg_ctlcluster 15 main start || true
+for i in $(seq 30); do pg_isready -q && break; sleep 1; done
 if ! runuser -u postgres -- psql -tAc "select 1 from pg_roles where rolname='pageredirect'" | grep -q 1; then
     runuser -u postgres -- psql -q -c "create role pageredirect login password 'pageredirect'" -c "create database pageredirect owner pageredirect"
     LOAD=1
